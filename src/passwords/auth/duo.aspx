@@ -1,4 +1,4 @@
-<%@ Page Language="vb" AutoEventWireup="false" CodeFile="duo.aspx.vb" Inherits="passwords_auth_duo" ViewStateEncryptionMode="Always" %>
+<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="duo.aspx.vb" Inherits="passwords_auth_duo" ViewStateEncryptionMode="Always" %>
 
 <!DOCTYPE html>
 
@@ -66,6 +66,29 @@
                 });
 
                 hiddenField.value = deviceId;
+            }
+
+            function UseThisDevice(deviceId, type) {
+                $('#<%= hfDeviceIdSms.ClientID %>').val(type == 'sms' ? deviceId : '');
+                $('#<%= hfDeviceIdPhone.ClientID %>').val(type == 'phone' ? deviceId : '');
+                $('#<%= hfDeviceIdPush.ClientID %>').val(type == 'push' ? deviceId : '');
+                $('#<%= btnUseDevice.ClientID %>').click();
+            }
+
+            function adjustDialogHeight() {
+                $('#<%= ScreenOptions.ClientID %>').css('height', '460px');
+            }
+
+            function SendPushButton_Click() {
+                <%= ClientScript.GetPostBackEventReference(SendPushButton, "") %>;
+            }
+
+            function SendPushButton2_Click() {
+                <%= ClientScript.GetPostBackEventReference(SendPushButton2, "") %>;
+            }
+
+            function PasscodeButton_Click() {
+                <%= ClientScript.GetPostBackEventReference(btnLoginAfterPasscode, "") %>;
             }
 
         </script>
