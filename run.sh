@@ -19,7 +19,7 @@ install() {
     local packages="mono-fastcgi-server4 nginx-light libmono-sqlite4.0-cil sqlite3 curl"
     if ! dpkg -s $packages > /dev/null 2>&1; then
         apt-get update
-        DEBIAN_FRONTEND=noninteractive apt-get install -y --no-install-recommends $packages
+        DEBIAN_FRONTEND=noninteractive apt-get install -y $packages
     fi
     npm ci --no-audit --no-fund
 }
