@@ -88,10 +88,12 @@ Public Class DuoPageTests
     <Fact>
     Public Sub StatusErrorIsResetByTimer1()
         Dim page As DuoPage = DuoPage.SignIn("")
+        Dim otherUser As DuoPage = DuoPage.SignIn("")
         page.PostBack("SendPushButton")
         Assert.Equal("Status: Username cannot be blank.", page.Status)
         For tick As Integer = 1 To 5
             page.PostBack("Timer1")
+            otherUser.PostBack("Timer1")
         Next
         Assert.Equal("Status: Username cannot be blank.", page.Status)
         page.PostBack("Timer1")

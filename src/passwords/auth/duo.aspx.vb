@@ -43,7 +43,14 @@ Public Class passwords_auth_duo
     Protected WithEvents hfDeviceIdPush As Global.System.Web.UI.WebControls.HiddenField
     Protected WithEvents form1 As Global.System.Web.UI.HtmlControls.HtmlForm
 
-    Public Shared Counter As Integer = 0
+    Public Property Counter As Integer
+        Get
+            Return CInt(ViewState("Counter"))
+        End Get
+        Set(value As Integer)
+            ViewState("Counter") = value
+        End Set
+    End Property
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         If Not Page.IsPostBack Then
@@ -636,10 +643,10 @@ Public Class passwords_auth_duo
                     auth_ret = api.JSONApiCall(Of Dictionary(Of String, Object))("POST", "/auth/v2/auth", preAuthParams)
                     If auth_ret.ContainsKey("txid") Then
                         Dim authStatusParams As New Dictionary(Of String, String)()
-                        preAuthParams("txid") = auth_ret("txid").ToString
+                        authStatusParams("txid") = auth_ret("txid").ToString
                         preAuthParams("ipaddr") = _IPAddress
 
-                        auth_status_ret = api.JSONApiCall(Of Dictionary(Of String, Object))("GET", "/auth/v2/auth_status", preAuthParams)
+                        auth_status_ret = api.JSONApiCall(Of Dictionary(Of String, Object))("GET", "/auth/v2/auth_status", authStatusParams)
                         If auth_status_ret.ContainsKey("result") Then
 
                             Dim _Status As String = auth_status_ret("result").ToString().ToLower()
