@@ -78,9 +78,9 @@ Public Class passwords_auth_duo
     End Sub
 
     Protected Sub btnUseDevice_Click(sender As Object, e As EventArgs) Handles btnUseDevice.Click
-        If hfDeviceIdSms.Value.ToString <> "" AndAlso hfDeviceIdPhone.Value.ToString = "" AndAlso hfDeviceIdPush.Value.ToString = "" Then CallSmsCode(hfDeviceIdSms.Value)
-        If hfDeviceIdPhone.Value.ToString <> "" AndAlso hfDeviceIdSms.Value.ToString = "" AndAlso hfDeviceIdPush.Value.ToString = "" Then CallPhoneCode(hfDeviceIdPhone.Value)
-        If hfDeviceIdPhone.Value.ToString = "" AndAlso hfDeviceIdSms.Value.ToString = "" AndAlso hfDeviceIdPush.Value.ToString <> "" Then CallPushCode(hfDeviceIdPush.Value)
+        If hfDeviceIdSms.Value <> "" AndAlso hfDeviceIdPhone.Value = "" AndAlso hfDeviceIdPush.Value = "" Then CallSmsCode(hfDeviceIdSms.Value)
+        If hfDeviceIdPhone.Value <> "" AndAlso hfDeviceIdSms.Value = "" AndAlso hfDeviceIdPush.Value = "" Then CallPhoneCode(hfDeviceIdPhone.Value)
+        If hfDeviceIdPhone.Value = "" AndAlso hfDeviceIdSms.Value = "" AndAlso hfDeviceIdPush.Value <> "" Then CallPushCode(hfDeviceIdPush.Value)
     End Sub
 
     Public Sub QueryPasswordListOptions()
@@ -181,7 +181,7 @@ Public Class passwords_auth_duo
             Timer1.Enabled = True
 
             Dim javaScript As String = "SendPushButton2_Click();"
-            ScriptManager.RegisterStartupScript(Me, Me.GetType(), "MyJavaScript", javaScript.ToString(), True)
+            ScriptManager.RegisterStartupScript(Me, Me.GetType(), "MyJavaScript", javaScript, True)
         End If
     End Sub
 
@@ -279,11 +279,11 @@ Public Class passwords_auth_duo
         Catch ex As Exception
             Session("PasswordListAuthenticated_" & Session("PasswordListID")) = False
 
-            If ex.Message.ToString.Contains("no capable device") Then
+            If ex.Message.Contains("no capable device") Then
                 StatusLabel.Text = "Status: No Device Found for User."
                 StatusLabel.ForeColor = Color.Red
             Else
-                StatusLabel.Text = "Status: " & ex.Message.ToString
+                StatusLabel.Text = "Status: " & ex.Message
                 StatusLabel.ForeColor = Color.Red
             End If
 
@@ -298,9 +298,9 @@ Public Class passwords_auth_duo
         For Each deviceStuff As Object In Devices
             For Each kvp As KeyValuePair(Of String, Object) In deviceStuff
 
-                If kvp.Key.ToString = "device" Then tmpDevice = kvp.Value.ToString
+                If kvp.Key = "device" Then tmpDevice = kvp.Value.ToString
 
-                If kvp.Key.ToString = "name" AndAlso _DeviceID = "" Then
+                If kvp.Key = "name" AndAlso _DeviceID = "" Then
                     If kvp.Value.ToString.ToLower = DeviceName.ToLower Then
                         _DeviceID = tmpDevice
                     End If
@@ -515,7 +515,7 @@ Public Class passwords_auth_duo
                         Timer1.Enabled = False
 
                         Dim javaScript As String = "adjustDialogHeight();"
-                        ScriptManager.RegisterStartupScript(Me, Me.GetType(), "MyJavaScript", javaScript.ToString(), True)
+                        ScriptManager.RegisterStartupScript(Me, Me.GetType(), "MyJavaScript", javaScript, True)
                     Else
                         Dim auth_ret As Object = api.JSONApiCall(Of Dictionary(Of String, Object))("POST", "/auth/v2/auth", preAuthParams)
                         If auth_ret.ContainsKey("txid") Then
@@ -539,11 +539,11 @@ Public Class passwords_auth_duo
         Catch ex As Exception
             Session("PasswordListAuthenticated_" & Session("PasswordListID")) = False
 
-            If ex.Message.ToString.Contains("no capable device") Then
+            If ex.Message.Contains("no capable device") Then
                 StatusLabel.Text = "Status: No Device Found for User."
                 StatusLabel.ForeColor = Color.Red
             Else
-                StatusLabel.Text = "Status: " & ex.Message.ToString
+                StatusLabel.Text = "Status: " & ex.Message
                 StatusLabel.ForeColor = Color.Red
             End If
 
@@ -775,7 +775,7 @@ Public Class passwords_auth_duo
                         Timer1.Enabled = False
 
                         Dim javaScript As String = "adjustDialogHeight();"
-                        ScriptManager.RegisterStartupScript(Me, Me.GetType(), "MyJavaScript", javaScript.ToString(), True)
+                        ScriptManager.RegisterStartupScript(Me, Me.GetType(), "MyJavaScript", javaScript, True)
                     Else
                         Dim auth_ret As Object = api.JSONApiCall(Of Dictionary(Of String, Object))("POST", "/auth/v2/auth", preAuthParams)
                         If auth_ret.ContainsKey("txid") Then
@@ -804,11 +804,11 @@ Public Class passwords_auth_duo
         Catch ex As Exception
             Session("PasswordListAuthenticated_" & Session("PasswordListID")) = False
 
-            If ex.Message.ToString.Contains("no capable device") Then
+            If ex.Message.Contains("no capable device") Then
                 StatusLabel.Text = "Status: No Device Found for User."
                 StatusLabel.ForeColor = Color.Red
             Else
-                StatusLabel.Text = "Status: " & ex.Message.ToString
+                StatusLabel.Text = "Status: " & ex.Message
                 StatusLabel.ForeColor = Color.Red
             End If
 
