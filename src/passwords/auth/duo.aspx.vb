@@ -84,10 +84,9 @@ Public Class passwords_auth_duo
     End Sub
 
     Public Sub QueryPasswordListOptions()
-        Dim _PasswordList As New DataTable
+        Dim _PasswordList As DataTable
 
-        Dim _PasswordListID As String() = New String(0) {}
-        _PasswordListID(0) = CStr(Session("PasswordListID"))
+        Dim _PasswordListID As String() = {CStr(Session("PasswordListID"))}
 
         _PasswordList = PasswordList.QueryPasswordListAccess(_PasswordListID)
 
@@ -108,7 +107,7 @@ Public Class passwords_auth_duo
     End Sub
 
     Public Sub QueryDuoSettings()
-        Dim _DuoSettings As New DataTable
+        Dim _DuoSettings As DataTable
         _DuoSettings = SystemSetting.QueryDuoSettings()
 
         For Each row As DataRow In _DuoSettings.Rows
