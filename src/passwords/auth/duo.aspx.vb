@@ -197,8 +197,6 @@ Public Class passwords_auth_duo
         Dim _IPAddress As String = ""
 
         Try
-            Dim _DuoDevices As String = ""
-
             Dim api As New DuoApi(_DuoIntegrationKey, _DuoSecretKey, _DuoAPIHostName)
 
             Dim preAuthParams As New Dictionary(Of String, String)()
@@ -221,8 +219,6 @@ Public Class passwords_auth_duo
                     For Each preAuthRetKVP As KeyValuePair(Of String, Object) In preAuthRet
                         If preAuthRetKVP.Key = "devices" Then
                             _Devices = preAuthRetKVP.Value
-
-                            _DuoDevices = _DuoDevices + preAuthRetKVP.Value.ToString & ", "
                         End If
                     Next
 
@@ -390,7 +386,6 @@ Public Class passwords_auth_duo
         Dim _DuoSecretKey As String = Session("DuoSecretKey")
         Dim _DuoAPIHostName As String = Session("DuoAPIHostName")
 
-        Dim _ErrorMessage As String = ""
         Dim _IPAddress As String = ""
 
         Dim api As New DuoApi(_DuoIntegrationKey, _DuoSecretKey, _DuoAPIHostName)
@@ -447,7 +442,6 @@ Public Class passwords_auth_duo
             Dim _DuoSecretKey As String = Session("DuoSecretKey")
             Dim _DuoAPIHostName As String = Session("DuoAPIHostName")
 
-            Dim _ErrorMessage As String = ""
             Dim _IPAddress As String = ""
 
             Dim api As New DuoApi(_DuoIntegrationKey, _DuoSecretKey, _DuoAPIHostName)
@@ -555,7 +549,6 @@ Public Class passwords_auth_duo
         Dim _DuoSecretKey As String = Session("DuoSecretKey")
         Dim _DuoAPIHostName As String = Session("DuoAPIHostName")
 
-        Dim _ErrorMessage As String = ""
         Dim _IPAddress As String = ""
 
         Dim api As New DuoApi(_DuoIntegrationKey, _DuoSecretKey, _DuoAPIHostName)
@@ -702,7 +695,6 @@ Public Class passwords_auth_duo
             Dim _DuoSecretKey As String = Session("DuoSecretKey")
             Dim _DuoAPIHostName As String = Session("DuoAPIHostName")
 
-            Dim _ErrorMessage As String = ""
             Dim _IPAddress As String = ""
 
             Dim api As New DuoApi(_DuoIntegrationKey, _DuoSecretKey, _DuoAPIHostName)
@@ -881,7 +873,6 @@ Public Class passwords_auth_duo
         Dim _DuoSecretKey As String = Session("DuoSecretKey")
         Dim _DuoAPIHostName As String = Session("DuoAPIHostName")
 
-        Dim _ErrorMessage As String = ""
         Dim _IPAddress As String = ""
 
         Dim api As New DuoApi(_DuoIntegrationKey, _DuoSecretKey, _DuoAPIHostName)
