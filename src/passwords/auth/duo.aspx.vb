@@ -290,8 +290,8 @@ Public Class passwords_auth_duo
         Dim _DeviceID As String = ""
         Dim tmpDevice As String = ""
 
-        For Each deviceStuff As Object In Devices
-            For Each kvp As KeyValuePair(Of String, Object) In deviceStuff
+        For Each device As Object In Devices
+            For Each kvp As KeyValuePair(Of String, Object) In device
 
                 If kvp.Key = "device" Then tmpDevice = kvp.Value.ToString
 
